@@ -1,0 +1,328 @@
+Imports System.Runtime.InteropServices
+Imports Microsoft.Win32
+Imports System.IO
+
+Partial Public Class Form1
+    Inherits Form
+
+#Region "Win32API関連"
+    Public Const PROCESS_QUERY_INFORMATION = &H400
+
+    ''' <summary>
+    ''' Each pair of hex digits becomes one character, so "4142" gives "AB". A trailing odd digit is
+    ''' ignored.
+    ''' </summary>
+    Public Function HexToString(ByVal hex As String) As String
+        Dim ret As New System.Text.StringBuilder(hex.Length \ 2)
+        For i As Integer = 0 To hex.Length - 2 Step 2
+            ret.Append(Chr(Convert.ToByte(hex.Substring(i, 2), 16)))
+        Next
+        Return ret.ToString
+    End Function
+
+    ''' <summary>
+    ''' プロセス実体取得
+    ''' </summary>
+    Public Shared Function EnumProcesses() As List(Of PROCESSENTRY32)
+        ' Flag 2 asks for a process snapshot. The process id argument is ignored for that flag.
+        Dim _hShot As System.IntPtr = CreateToolhelp32Snapshot(2, 0)
+        If _hShot = System.IntPtr.Zero Then
+            ' Callers must handle Nothing when the snapshot or the first entry cannot be read.
+            Return Nothing
+        End If
+
+        Dim _processEntry As New PROCESSENTRY32()
+        ' dwSize must be set before Process32First, or the call fails.
+        _processEntry.dwSize = PROCESSENTRY32.Size
+        If Process32First(_hShot, _processEntry) = 0 Then
+            CloseHandle(_hShot)
+            Return Nothing
+        End If
+
+        Dim _processes As New List(Of PROCESSENTRY32)()
+        ' The first entry is added before Process32Next, so a one-process snapshot still yields
+        ' one item.
+        Do
+            _processes.Add(_processEntry)
+        Loop While Process32Next(_hShot, _processEntry) <> 0
+
+        CloseHandle(_hShot)
+        Return _processes
+    End Function
+
+
+    Public Function fullPath(ByVal _process As System.Diagnostics.Process) As String
+        Dim exePath As String = ""
+        ' Version 6 and later use QueryFullProcessImageName with limited query rights. Earlier
+        ' versions read the main module instead.
+        If (Environment.OSVersion.Version.Major >= 6) Then
+            Dim hProcess As System.IntPtr = OpenProcess(ProcessAccessFlags.QueryLimitedInformation, False, _process.Id)
+            Try
+                If hProcess <> IntPtr.Zero Then
+                    ' Capacity is taken from this constant, so paths longer than 1024 characters
+                    ' are not returned.
+                    Dim exeName As New Text.StringBuilder(PROCESS_QUERY_INFORMATION)
+                    If QueryFullProcessImageName(hProcess, 0, exeName, exeName.Capacity) Then
+                        exePath = exeName.ToString
+                    End If
+                End If
+            Finally
+                CloseHandle(hProcess)
+            End Try
+        Else
+            exePath = _process.MainModule.FileName
+        End If
+        ' Returns an empty string when the handle cannot be opened or the query fails.
+        Return exePath
+    End Function
+
+    Public Function GetAllTCPConnections() As MIB_TCPROW_OWNER_PID()
+
+        Dim AllConnections() As MIB_TCPROW_OWNER_PID = Nothing
+        Dim TCPTable As MIB_TCPTABLE_OWNER_PID
+        Dim pTCPTable As IntPtr
+        Dim pTCPRow As IntPtr
+        Dim s As Integer
+        Dim BytesNeeded As Integer = 0
+
+        'First call is only to get how much space is needed for pTCPTable (BytesNeeded).
+        'OutLen is set by the function
+        'IpVersion 2 = IPv4
+        'Class 5 = TCP_TABLE_OWNER_PID_ALL, we ask for the PID and all other values
+        GetExtendedTcpTable(Nothing, BytesNeeded, False, 2, 5, 0)
+
+        ' BytesNeeded comes from the sizing call above. The table can grow between the two calls,
+        ' in which case the second call does not return 0 and nothing is read.
+        pTCPTable = Marshal.AllocHGlobal(BytesNeeded)
+
+        'Second call actually fills the pTCPTable structure with the information we need
+        If GetExtendedTcpTable(pTCPTable, BytesNeeded, False, 2, 5, 0) = 0 Then
+            'Return the structure for marshalling
+            TCPTable = CType(Marshal.PtrToStructure(pTCPTable, GetType(MIB_TCPTABLE_OWNER_PID)), MIB_TCPTABLE_OWNER_PID)
+
+            ' A table with zero entries gives an empty array. If the second call fails, the result
+            ' stays Nothing.
+            ReDim AllConnections(TCPTable.NumberOfEntries - 1)
+
+            For s = 0 To TCPTable.NumberOfEntries - 1
+
+                ' Rows follow the entry-count field, so row s starts at the table address plus
+                ' that field's size plus s times the row size.
+                pTCPRow = New System.IntPtr(pTCPTable.ToInt32() + Marshal.SizeOf(TCPTable.NumberOfEntries) + Marshal.SizeOf(GetType(MIB_TCPROW_OWNER_PID)) * s)
+                AllConnections(s) = CType(Marshal.PtrToStructure(pTCPRow, GetType(MIB_TCPROW_OWNER_PID)), MIB_TCPROW_OWNER_PID)
+
+            Next
+
+        End If
+
+        Marshal.FreeHGlobal(pTCPTable)
+        Return AllConnections
+
+    End Function
+
+    Function MIB_ROW_To_TCP(ByVal row As MIB_TCPROW_OWNER_PID) As TcpConnection
+        Dim tcp As New TcpConnection()
+        Dim addr As System.Net.IPAddress
+
+        tcp.State = row.state
+
+        addr = New System.Net.IPAddress(CType(row.localAddress, Int64))
+        tcp.localAddress = addr.ToString()
+        ' Ports arrive in network byte order in the low 16 bits, so the two bytes are swapped:
+        ' 0x5000 (20480) becomes 0x50 + 0 = 80.
+        tcp.LocalPort = row.LocalPort \ &H100 + (row.LocalPort Mod &H100) * &H100
+
+        addr = New System.Net.IPAddress(CType(row.RemoteAddress, Int64))
+        tcp.RemoteAddress = addr.ToString()
+        ' Same byte swap as the local port.
+        tcp.remotePort = row.remotePort \ &H100 + (row.remotePort Mod &H100) * &H100
+
+        tcp.Proc = row.PID.ToString()
+
+        Return tcp
+    End Function
+
+#End Region
+
+    ''' <summary>
+    ''' Sorts and de-duplicates the caller's list in place and returns that same list. An empty list
+    ''' is returned unchanged.
+    ''' </summary>
+    Private Shared Function remove_dup_ar(ByVal inputar As List(Of String))
+        inputar.Sort()
+        ' Walking backwards means RemoveAt only shifts entries that have already been checked.
+        For i As Integer = inputar.Count - 1 To 0 Step -1
+            ' /*** since all identical strings will currently
+            '  * be next to each other, all we have to do is
+            '  * to check them two at a time and only put one
+            '  * of them in if they are different ***/
+            If i = 0 Then Exit For
+            If inputar(i).ToString() = inputar(i - 1).ToString() Then
+                inputar.RemoveAt(i)
+            End If
+        Next
+        remove_dup_ar = inputar
+    End Function
+
+    ''' <summary>
+    ''' Must be assigned before ListFiles or the registry routines run, since they add to it on
+    ''' errors.
+    ''' </summary>
+    Public Shared errcode_ar As List(Of String)
+
+    ''' <summary>
+    ''' Adds every file matching pattern, except .ini files, from this directory and all its
+    ''' subdirectories.
+    ''' </summary>
+    Private Sub ListFiles(ByVal lst As List(Of String), ByVal pattern As String, ByVal dir_info As DirectoryInfo)
+        Dim fi_list() As FileInfo
+        Dim di_list() As DirectoryInfo
+        Try
+            'get the files in this directory
+            fi_list = dir_info.GetFiles(pattern)
+            ' add the files to the list
+            Dim ff As FileInfo
+            For Each ff In fi_list
+                If LCase(Path.GetExtension(ff.FullName)) <> ".ini" Then
+                    lst.Add(ff.FullName())
+                End If
+            Next ff
+            fi_list = Nothing
+            ' get the directories
+            di_list = dir_info.GetDirectories()
+            Dim di As DirectoryInfo
+            ' for each child directory, recurse
+            For Each di In di_list
+                ListFiles(lst, pattern, di)
+            Next di
+        Catch err As Exception
+            ' A failure stops this directory only. Files already added stay in the list, and the
+            ' remaining subdirectories here are skipped.
+            errcode_ar.Add(dir_info.ToString + " : " + err.Message)
+            Exit Sub
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Each output line is name -/- value -/- type -/- key path. An error on one value drops the
+    ''' rest of that key, and the next subkey is still read.
+    ''' </summary>
+    Private Sub listallgetvalue_hklm(ByVal outlist As List(Of String), ByVal inlist As List(Of String))
+        Dim regvaluekind As RegistryValueKind
+        Dim regkey As RegistryKey
+        Dim regstring As String = ""
+        Dim regval As String
+        Dim regvalarr() As String
+        Dim regsubvalarr() As String
+        Dim regsubkey As String
+        Dim regsubval As Byte()
+        For Each regsubkey In inlist
+            Try
+                regkey = My.Computer.Registry.LocalMachine.OpenSubKey(regsubkey, False)
+                If regkey IsNot Nothing Then
+                    regvalarr = regkey.GetValueNames
+                    For Each regval In regvalarr
+                        regvaluekind = regkey.GetValueKind(regval)
+                        regstring = ""
+                        Select Case regvaluekind
+                            Case RegistryValueKind.MultiString
+                                regsubvalarr = regkey.GetValue(regval)
+                                For ii As Integer = 0 To regsubvalarr.Length - 1
+                                    ' Strings are joined with no separator.
+                                    regstring += regsubvalarr(ii)
+                                Next
+                                outlist.Add(regval + " -/- " + regstring + " -/- " + "REG_MULTI_SZ" + " -/- " + regkey.ToString)
+                                Continue For
+                            Case RegistryValueKind.Binary
+                                regsubval = regkey.GetValue(regval)
+                                For ii As Integer = 0 To regsubval.Length - 1
+                                    ' Each byte becomes two hex digits and a space, so 0A FF gives
+                                    ' "0A FF ".
+                                    regstring = regstring + (Hex(regsubval(ii))).PadLeft(2, "0") + " "
+                                Next
+                                outlist.Add(regval + " -/- " + regstring + " -/- " + "REG_BINARY" + " -/- " + regkey.ToString)
+                                Continue For
+                            Case RegistryValueKind.DWord
+                                ' Gives 8 hex digits followed by the decimal value, so 255 becomes
+                                ' "000000FF(255)".
+                                regstring = Format(regkey.GetValue(regval), "X8") + "(" & regkey.GetValue(regval) & ")"
+                                outlist.Add(regval + " -/- " + regstring + " -/- " + "REG_DWORD" + " -/- " + regkey.ToString)
+                                Continue For
+                            Case RegistryValueKind.QWord
+                                ' QWORD values are left out of the output.
+                                Continue For
+                            Case RegistryValueKind.ExpandString
+                                outlist.Add(regval + " -/- " + regkey.GetValue(regval).ToString + " -/- " + "REG_EXPAND_SZ" + " -/- " + regkey.ToString)
+                                Continue For
+                            Case RegistryValueKind.Unknown
+                                outlist.Add(regval + " -/- " + " -/- " + "REG_Unknown" + " -/- " + regkey.ToString)
+                                Continue For
+                        End Select
+                        ' Any kind not matched above is labelled REG_SZ.
+                        outlist.Add(regval + " -/- " + regkey.GetValue(regval).ToString + " -/- " + "REG_SZ" + " -/- " + regkey.ToString)
+                    Next
+                End If
+            Catch err As Exception
+                errcode_ar.Add("GetValueKind Error : " + "HKLM\" + regsubkey + " " + err.Message)
+            End Try
+        Next
+    End Sub
+    ''' <summary>
+    ''' Same layout and error handling as listallgetvalue_hklm, but reads HKEY_CURRENT_USER and logs
+    ''' errors with an HKCU\ prefix.
+    ''' </summary>
+    Private Sub listallgetvalue_hkcu(ByVal outlist As List(Of String), ByVal inlist As List(Of String))
+        Dim regvaluekind As RegistryValueKind
+        Dim regkey As RegistryKey
+        Dim regstring As String = ""
+        Dim regval As String
+        Dim regvalarr() As String
+        Dim regsubvalarr() As String
+        Dim regsubkey As String
+        Dim regsubval As Byte()
+        For Each regsubkey In inlist
+            Try
+                regkey = My.Computer.Registry.CurrentUser.OpenSubKey(regsubkey, False)
+                If regkey IsNot Nothing Then
+                    regvalarr = regkey.GetValueNames
+                    For Each regval In regvalarr
+                        regvaluekind = regkey.GetValueKind(regval)
+                        regstring = ""
+                        Select Case regvaluekind
+                            Case RegistryValueKind.MultiString
+                                regsubvalarr = regkey.GetValue(regval)
+                                For ii As Integer = 0 To regsubvalarr.Length - 1
+                                    regstring += regsubvalarr(ii)
+                                Next
+                                outlist.Add(regval + " -/- " + regstring + " -/- " + "REG_MULTI_SZ" + " -/- " + regkey.ToString)
+                                Continue For
+                            Case RegistryValueKind.Binary
+                                regsubval = regkey.GetValue(regval)
+                                For ii As Integer = 0 To regsubval.Length - 1
+                                    regstring = regstring + (Hex(regsubval(ii))).PadLeft(2, "0") + " "
+                                Next
+                                outlist.Add(regval + " -/- " + regstring + " -/- " + "REG_BINARY" + " -/- " + regkey.ToString)
+                                Continue For
+                            Case RegistryValueKind.DWord
+                                regstring = Format(regkey.GetValue(regval), "X8") + "(" & regkey.GetValue(regval) & ")"
+                                outlist.Add(regval + " -/- " + regstring + " -/- " + "REG_DWORD" + " -/- " + regkey.ToString)
+                                Continue For
+                            Case RegistryValueKind.QWord
+                                Continue For
+                            Case RegistryValueKind.ExpandString
+                                outlist.Add(regval + " -/- " + regkey.GetValue(regval).ToString + " -/- " + "REG_EXPAND_SZ" + " -/- " + regkey.ToString)
+                                Continue For
+                            Case RegistryValueKind.Unknown
+                                outlist.Add(regval + " -/- " + " -/- " + "REG_Unknown" + " -/- " + regkey.ToString)
+                                Continue For
+                        End Select
+                        outlist.Add(regval + " -/- " + regkey.GetValue(regval).ToString + " -/- " + "REG_SZ" + " -/- " + regkey.ToString)
+                    Next
+                End If
+            Catch err As Exception
+                errcode_ar.Add("GetValueKind Error : " + "HKCU\" + regsubkey + " " + err.Message)
+            End Try
+        Next
+    End Sub
+
+End Class
