@@ -171,6 +171,15 @@ Partial Public Class Form1
     Public Shared errcode_ar As List(Of String)
 
     ''' <summary>
+    ''' What the load is reading now; the splash shows it on each tick.
+    ''' </summary>
+    Public Shared frm3labelstring As String = ""
+
+    ' The skip lists that filterAdd fills.
+    Friend filter_svc_dll, filter_default_svc, filter_shellarray, filter_drivers As String
+    Friend filter_shell_op, filter_shell_ex, filter_ieExt As String
+
+    ''' <summary>
     ''' Adds every file matching pattern, except .ini files, from this directory and all its
     ''' subdirectories.
     ''' </summary>

@@ -13,6 +13,34 @@ Public Function IsWow64Process(ByVal hProcess As IntPtr, ByRef bWow64Process As 
 Public Function OpenProcess(ByVal Access As Integer, ByVal InheritHandle As Boolean, ByVal ProcessId As Integer) As IntPtr
     End Function
 
+    <DllImport("kernel32")> _
+    Public Function QueryFullProcessImageName(ByVal hProcess As IntPtr, ByVal dwFlags As Integer, ByVal lpExeName As System.Text.StringBuilder, ByRef lpdwSize As Integer) As Boolean
+    End Function
+
+    <DllImport("kernel32")> _
+    Public Function CreateToolhelp32Snapshot(ByVal dwFlags As Integer, ByVal th32ProcessID As Integer) As IntPtr
+    End Function
+
+    <DllImport("kernel32", CharSet:=CharSet.Auto)> _
+    Public Function Process32First(ByVal hSnapshot As IntPtr, ByRef lppe As PROCESSENTRY32) As Integer
+    End Function
+
+    <DllImport("kernel32", CharSet:=CharSet.Auto)> _
+    Public Function Process32Next(ByVal hSnapshot As IntPtr, ByRef lppe As PROCESSENTRY32) As Integer
+    End Function
+
+    <DllImport("kernel32")> _
+    Public Function CloseHandle(ByVal hObject As IntPtr) As Boolean
+    End Function
+
+    <DllImport("iphlpapi")> _
+    Public Function GetExtendedTcpTable(ByVal pTcpTable As IntPtr, ByRef dwOutBufLen As Integer, ByVal sort As Boolean, ByVal ipVersion As Integer, ByVal tblClass As Integer, ByVal reserved As Integer) As Integer
+    End Function
+
+    Public Enum ProcessAccessFlags As Integer
+        QueryLimitedInformation = &H1000
+    End Enum
+
     <DllImport("kernel32.dll", CharSet:=CharSet.Auto)> _
     Public Function GetLongPathName(ByVal lpszShortPath As String, ByVal lpszLongPath As System.Text.StringBuilder, ByVal cchBuffer As Integer) As Integer
     End Function
@@ -309,3 +337,42 @@ Public Function OpenProcess(ByVal Access As Integer, ByVal InheritHandle As Bool
     End Function
 
 End Module
+
+<StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Auto)> _
+Public Structure PROCESSENTRY32
+    Public dwSize As Integer
+    Public cntUsage As Integer
+    Public th32ProcessID As Integer
+    Public th32DefaultHeapID As IntPtr
+    Public th32ModuleID As Integer
+    Public cntThreads As Integer
+    Public th32ParentProcessID As Integer
+    Public pcPriClassBase As Integer
+    Public dwFlags As Integer
+    <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=260)> Public szExeFile As String
+    Public Shared ReadOnly Size As Integer = Marshal.SizeOf(GetType(PROCESSENTRY32))
+End Structure
+
+<StructLayout(LayoutKind.Sequential)> _
+Public Structure MIB_TCPTABLE_OWNER_PID
+    Public NumberOfEntries As Integer
+End Structure
+
+<StructLayout(LayoutKind.Sequential)> _
+Public Structure MIB_TCPROW_OWNER_PID
+    Public state As UInteger
+    Public localAddress As UInteger
+    Public LocalPort As UInteger
+    Public RemoteAddress As UInteger
+    Public remotePort As UInteger
+    Public PID As UInteger
+End Structure
+
+Public Class TcpConnection
+    Public State As Integer
+    Public localAddress As String
+    Public LocalPort As Integer
+    Public RemoteAddress As String
+    Public remotePort As Integer
+    Public Proc As String
+End Class
