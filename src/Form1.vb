@@ -108,7 +108,7 @@ Partial Public Class Form1
 
                 ' Rows follow the entry-count field, so row s starts at the table address plus
                 ' that field's size plus s times the row size.
-                pTCPRow = New System.IntPtr(pTCPTable.ToInt32() + Marshal.SizeOf(TCPTable.NumberOfEntries) + Marshal.SizeOf(GetType(MIB_TCPROW_OWNER_PID)) * s)
+                pTCPRow = New System.IntPtr(pTCPTable.ToInt64() + Marshal.SizeOf(TCPTable.NumberOfEntries) + Marshal.SizeOf(GetType(MIB_TCPROW_OWNER_PID)) * s)
                 AllConnections(s) = CType(Marshal.PtrToStructure(pTCPRow, GetType(MIB_TCPROW_OWNER_PID)), MIB_TCPROW_OWNER_PID)
 
             Next
