@@ -334,4 +334,110 @@ Partial Public Class Form1
         Next
     End Sub
 
+    ''' <summary>
+    ''' Scans each stage into ListView1 and shows on the splash what it is reading. An item whose
+    ''' text, lowered and in brackets, stands in one of filterAdd's lists is left out.
+    ''' </summary>
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        errcode_ar = New List(Of String)
+        filterAdd()
+        ListView1.BeginUpdate()
+
+        Const svcRoot As String = "SYSTEM\CurrentControlSet\Services"
+        stage("HKLM\" & svcRoot)
+        For Each svc As String In subkeyNames(Registry.LocalMachine, svcRoot)
+            Dim key As String = svcRoot & "\" & svc
+            Dim svcType As Integer = Val("&H" & rvkvalue_hklm(key, "Type"))
+            Dim dll As String = rvkvalue_hklm(key & "\Parameters", "ServiceDll")
+            If svcType >= 16 Then
+                If Not inList(filter_default_svc, svc) AndAlso Not inList(filter_svc_dll, Mid(dll, InStrRev(dll, "\") + 1)) Then
+                    addRow("Service", svc, If(dll <> "", dll, rvkvalue_hklm(key, "ImagePath")), "", "HKLM\" & key)
+                End If
+            ElseIf (svcType = 1 OrElse svcType = 2) AndAlso Not inList(filter_drivers, svc) Then
+                addRow("Driver", svc, rvkvalue_hklm(key, "ImagePath"), "", "HKLM\" & key)
+            End If
+        Next
+
+        stage("HKCR shell extensions")
+        Dim parents As New List(Of String)(New String() {"*", "AllFilesystemObjects", "DesktopBackground", "Directory", "Directory\Background", "Drive", "Folder"})
+        For Each clsidRoot As String In New String() {"CLSID", "Wow6432Node\CLSID"}
+            For Each clsid As String In subkeyNames(Registry.ClassesRoot, clsidRoot)
+                parents.Add(clsidRoot & "\" & clsid)
+            Next
+        Next
+        Dim shellKeys As New List(Of String)
+        For Each parent As String In parents
+            listallsubkeys(shellKeys, "HKCR", parent & "\shell", False)
+            listallsubkeys(shellKeys, "HKCR", parent & "\shellex\ContextMenuHandlers", False)
+        Next
+        For i As Integer = 0 To shellKeys.Count - 1
+            shellKeys(i) = LCase(shellKeys(i))
+            If shellKeys(i).EndsWith("\command") Then shellKeys(i) = shellKeys(i).Substring(0, shellKeys(i).Length - 8)
+        Next
+        For Each key As String In remove_dup_ar(shellKeys)
+            Dim handler As Boolean = key.Contains("\shellex\")
+            If inList(filter_shellarray, key) OrElse inList(If(handler, filter_shell_ex, filter_shell_op), "hkcr\" & key) Then Continue For
+            Dim name As String = Mid(key, InStrRev(key, "\") + 1)
+            If handler Then
+                Dim clsid As String = rvkvalue_hkcr(key, "")
+                addRow("Context menu handler", name, rvkvalue_hkcr("CLSID\" & If(clsid <> "", clsid, name) & "\InprocServer32", ""), "", "HKCR\" & key)
+            Else
+                addRow("Shell verb", name, rvkvalue_hkcr(key & "\command", ""), "", "HKCR\" & key)
+            End If
+        Next
+
+        stage("Internet Explorer add-ons")
+        For Each addonRoot As String In New String() {"SOFTWARE\Microsoft\Windows\CurrentVersion\Explorer\Browser Helper Objects", "SOFTWARE\Microsoft\Windows\CurrentVersion\Ext\PreApproved"}
+            For Each clsid As String In subkeyNames(Registry.LocalMachine, addonRoot)
+                Dim dll As String = rvkvalue_hkcr("CLSID\" & clsid & "\InprocServer32", "")
+                If Not inList(filter_ieExt, dll) Then addRow("IE add-on", clsid, dll, "", "HKLM\" & addonRoot & "\" & clsid)
+            Next
+        Next
+
+        stage("Startup folders")
+        Const shellFolders As String = "SOFTWARE\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders"
+        For Each folder As String In New String() {rvkvalue_hkcu(shellFolders, "Startup"), rvkvalue_hklm(shellFolders, "Common Startup")}
+            If folder = "" Then Continue For
+            Dim files As New List(Of String)
+            ListFiles(files, "*", New DirectoryInfo(folder))
+            For Each file As String In files
+                addRow("Startup", Path.GetFileName(file), file, "", folder)
+            Next
+        Next
+
+        stage("Run keys")
+        Dim runKeys As New List(Of String)(New String() {"SOFTWARE\Microsoft\Windows\CurrentVersion\Run", "SOFTWARE\Microsoft\Windows\CurrentVersion\RunOnce"})
+        Dim runValues As New List(Of String)
+        listallgetvalue_hklm(runValues, runKeys)
+        listallgetvalue_hkcu(runValues, runKeys)
+        For Each line As String In runValues
+            Dim parts() As String = Split(line, " -/- ")
+            addRow("Run", parts(0), parts(1), parts(2), parts(3))
+        Next
+
+        For Each err As String In errcode_ar
+            addRow("Error", "", err, "", "")
+        Next
+        ListView1.EndUpdate()
+    End Sub
+
+    Private Sub stage(ByVal text As String)
+        frm3labelstring = text
+        Application.DoEvents()
+    End Sub
+
+    Private Shared Function inList(ByVal filter As String, ByVal text As String) As Boolean
+        Return filter.Contains("[" & LCase(text) & "]")
+    End Function
+
+    Private Shared Function subkeyNames(ByVal root As RegistryKey, ByVal keyname As String) As String()
+        Dim key As RegistryKey = root.OpenSubKey(keyname, False)
+        If key Is Nothing Then Return New String() {}
+        Return key.GetSubKeyNames
+    End Function
+
+    Private Sub addRow(ByVal category As String, ByVal name As String, ByVal value As String, ByVal kind As String, ByVal location As String)
+        ListView1.Items.Add(New ListViewItem(New String() {category, name, value, kind, location, "", ""}))
+    End Sub
+
 End Class
