@@ -32,6 +32,8 @@ Partial Class Form1
         Me.ColumnSize = New System.Windows.Forms.ColumnHeader()
         Me.ColumnMD5 = New System.Windows.Forms.ColumnHeader()
         Me.ImageList1 = New System.Windows.Forms.ImageList(Me.components)
+        Me.Button1 = New System.Windows.Forms.Button()
+        Me.SaveFileDialog1 = New System.Windows.Forms.SaveFileDialog()
         Me.SuspendLayout()
         '
         'ListView1
@@ -84,11 +86,25 @@ Partial Class Form1
         Me.ImageList1.ColorDepth = System.Windows.Forms.ColorDepth.Depth32Bit
         Me.ImageList1.ImageSize = New System.Drawing.Size(16, 16)
         '
+        'Button1
+        '
+        Me.Button1.Dock = System.Windows.Forms.DockStyle.Top
+        Me.Button1.Name = "Button1"
+        Me.Button1.Size = New System.Drawing.Size(1280, 28)
+        Me.Button1.TabIndex = 1
+        Me.Button1.Text = "Save"
+        '
+        'SaveFileDialog1
+        '
+        Me.SaveFileDialog1.DefaultExt = "html"
+        Me.SaveFileDialog1.Filter = "HTML files (*.html)|*.html"
+        '
         'Form1
         '
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None
         Me.ClientSize = New System.Drawing.Size(1280, 720)
         Me.Controls.Add(Me.ListView1)
+        Me.Controls.Add(Me.Button1)
         Me.Name = "Form1"
         Me.Text = "WindowexeAllViewer"
         Me.ResumeLayout(False)
@@ -103,4 +119,6 @@ Partial Class Form1
     Friend WithEvents ColumnSize As System.Windows.Forms.ColumnHeader
     Friend WithEvents ColumnMD5 As System.Windows.Forms.ColumnHeader
     Friend WithEvents ImageList1 As System.Windows.Forms.ImageList
+    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents SaveFileDialog1 As System.Windows.Forms.SaveFileDialog
 End Class

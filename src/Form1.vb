@@ -415,10 +415,98 @@ Partial Public Class Form1
             addRow("Run", parts(0), parts(1), parts(2), parts(3))
         Next
 
+        stage("Processes")
+        Dim processes As List(Of PROCESSENTRY32) = EnumProcesses()
+        If processes IsNot Nothing Then
+            For Each entry As PROCESSENTRY32 In processes
+                addProcess(entry)
+            Next
+        End If
+
+        stage("TCP connections")
+        Dim connections() As MIB_TCPROW_OWNER_PID = GetAllTCPConnections()
+        If connections IsNot Nothing Then
+            For Each row As MIB_TCPROW_OWNER_PID In connections
+                Dim tcp As TcpConnection = MIB_ROW_To_TCP(row)
+                addRow("TCP", tcp.localAddress & ":" & tcp.LocalPort, tcp.RemoteAddress & ":" & tcp.remotePort, "State " & tcp.State, "PID " & tcp.Proc)
+            Next
+        End If
+
+        stage("File details")
+        For Each item As ListViewItem In ListView1.Items
+            Dim target As String = fileOf(item.SubItems(2).Text)
+            If Not Path.IsPathRooted(target) Then Continue For
+            Try
+                Dim longPath As String = GetLongPath(target)
+                If longPath <> "" Then target = longPath
+                Dim size As String = GetFileSize(New FileInfo(target).Length)
+                Dim md5 As String = MD5CalcFile(target)
+                ImageList1.Images.Add(ExtractIcon(target))
+                item.ImageIndex = ImageList1.Images.Count - 1
+                item.SubItems(5).Text = size
+                item.SubItems(6).Text = md5
+            Catch ex As Exception
+                errcode_ar.Add(target & " : " & ex.Message)
+            End Try
+        Next
+
         For Each err As String In errcode_ar
             addRow("Error", "", err, "", "")
         Next
         ListView1.EndUpdate()
+    End Sub
+
+    ''' <summary>
+    ''' A row for one process, with its executable's path. One that has ended is logged instead.
+    ''' </summary>
+    Friend Sub addProcess(ByVal entry As PROCESSENTRY32)
+        Try
+            addRow("Process", entry.szExeFile, fullPath(Process.GetProcessById(entry.th32ProcessID)), "", "PID " & entry.th32ProcessID)
+        Catch ex As ArgumentException
+            errcode_ar.Add("PID " & entry.th32ProcessID & " : " & ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The file that a command names: environment variables expanded, then the text in quotes, or
+    ''' else the text with words after the file's name dropped.
+    ''' </summary>
+    Private Shared Function fileOf(ByVal command As String) As String
+        command = Environment.ExpandEnvironmentVariables(command).Trim
+        If command.StartsWith("""") Then Return command.Split(""""c)(1)
+        Do While command.Contains(" ") AndAlso Not File.Exists(command)
+            command = command.Substring(0, command.LastIndexOf(" "c))
+        Loop
+        Return command
+    End Function
+
+    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+        If SaveFileDialog1.ShowDialog(Me) = DialogResult.OK Then saveReport(SaveFileDialog1.FileName)
+    End Sub
+
+    ''' <summary>
+    ''' Writes the listing as an HTML table, each row's icon inline as a base64 PNG.
+    ''' </summary>
+    Friend Sub saveReport(ByVal fileName As String)
+        Dim html As New System.Text.StringBuilder("<html><head><meta charset=""utf-8""><title>WindowexeAllViewer</title></head><body><table border=""1""><tr><th></th>")
+        For Each column As ColumnHeader In ListView1.Columns
+            html.Append("<th>" & System.Net.WebUtility.HtmlEncode(column.Text) & "</th>")
+        Next
+        Dim png As String = Path.GetTempFileName()
+        For Each item As ListViewItem In ListView1.Items
+            html.Append("</tr><tr><td>")
+            If item.ImageIndex >= 0 Then
+                ImageList1.Images(item.ImageIndex).Save(png, Imaging.ImageFormat.Png)
+                html.Append("<img src=""data:image/png;base64," & imgToBase64(png) & """>")
+            End If
+            html.Append("</td>")
+            For Each cell As ListViewItem.ListViewSubItem In item.SubItems
+                html.Append("<td>" & System.Net.WebUtility.HtmlEncode(cell.Text) & "</td>")
+            Next
+        Next
+        html.Append("</tr></table></body></html>")
+        File.WriteAllText(fileName, html.ToString)
+        File.Delete(png)
     End Sub
 
     Private Sub stage(ByVal text As String)

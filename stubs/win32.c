@@ -212,6 +212,15 @@ void *ExtractAssociatedIcon(void *instance, const char *path, int32_t *index) {
         startup(&token, &input, NULL);
         create(32, 32, 0, 0x26200A, NULL, &bitmap);
     }
+    /* a plain grey square, so that the placeholder shows */
+    int (*context)(void *, void **) = gdiplus("GdipGetImageGraphicsContext");
+    int (*clear)(void *, uint32_t) = gdiplus("GdipGraphicsClear");
+    int (*release)(void *) = gdiplus("GdipDeleteGraphics");
+    void *graphics = NULL;
+    if (bitmap && context(bitmap, &graphics) == 0) {
+        clear(graphics, 0xFFB0B0B0);
+        release(graphics);
+    }
     return bitmap;
 }
 

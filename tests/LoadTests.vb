@@ -6,6 +6,8 @@ Public Class LoadedForm
     Implements IDisposable
     Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "wav-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Rows As New List(Of String())
+    Public ReadOnly ListenerPort As Integer
+    Public ReadOnly Report As String
 
     Public Sub New()
         Directory.CreateDirectory(Path.Combine(Dir, "startup"))
@@ -41,20 +43,26 @@ Public Class LoadedForm
         SetValues(Registry.CurrentUser, folders, "Startup", Path.Combine(Dir, "startup"))
         SetValues(Registry.LocalMachine, folders, "Common Startup", Path.Combine(Dir, "nowhere"))
         Const run As String = "SOFTWARE\Microsoft\Windows\CurrentVersion\Run"
-        SetValues(Registry.LocalMachine, run, "Tool", Dir & "/prog.exe /quiet")
+        SetValues(Registry.LocalMachine, run, "Tool", Dir & "/prog.exe /quiet", "Missing", Dir & "/missing.exe -x")
         Using k As RegistryKey = Registry.CurrentUser.CreateSubKey(run)
             k.SetValue("Expand", "%HOME%\x", RegistryValueKind.ExpandString)
             k.SetValue("Multi", {"a", "b"}, RegistryValueKind.MultiString)
             k.SetValue("Dword", 255, RegistryValueKind.DWord)
             k.SetValue("Binary", New Byte() {1, 171}, RegistryValueKind.Binary)
         End Using
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        ListenerPort = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
         Using f As New Form1()
             f.Show()
             For Each item As ListViewItem In f.ListView1.Items
-                Rows.Add(item.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text).ToArray())
+                Rows.Add(item.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text).Concat({item.ImageIndex.ToString()}).ToArray())
             Next
+            f.saveReport(Path.Combine(Dir, "report.html"))
+            Report = File.ReadAllText(Path.Combine(Dir, "report.html"))
             f.Close()
         End Using
+        listener.Stop()
     End Sub
 
     Private Shared Sub SetValues(ByVal root As RegistryKey, ByVal key As String, ByVal ParamArray nameValues() As Object)
@@ -126,7 +134,7 @@ Public Class LoadTests
     <Fact>
     Public Sub Run_keys_list_each_value_with_its_type()
         Dim run As List(Of String) = loaded.Listed("Run")
-        Assert.Equal(5, run.Count)
+        Assert.Equal(6, run.Count)
         Assert.Contains("Tool|" & loaded.Dir & "/prog.exe /quiet|REG_SZ|HKEY_LOCAL_MACHINE\software\microsoft\windows\currentversion\run", run)
         Assert.Contains("Dword|000000FF(255)|REG_DWORD|HKEY_CURRENT_USER\software\microsoft\windows\currentversion\run", run)
         Assert.Contains("Binary|01 AB |REG_BINARY|HKEY_CURRENT_USER\software\microsoft\windows\currentversion\run", run)
@@ -139,5 +147,52 @@ Public Class LoadTests
         Assert.Single(errors.Where(Function(r) r.Contains(Path.Combine(loaded.Dir, "nowhere"))))
         Assert.DoesNotContain(errors, Function(r) r.Contains("HKLM\") OrElse r.Contains("HKCU\") OrElse r.Contains("HKCR\"))
         Assert.Equal("Error", loaded.Rows.Last()(0))
+    End Sub
+
+    <Fact>
+    Public Sub Processes_list_each_with_its_path()
+        Dim own As Process = Process.GetCurrentProcess()
+        Dim exe As String = New Form1().fullPath(own)
+        Assert.Contains(Path.GetFileName(exe) & "|" & exe & "||PID " & own.Id, loaded.Listed("Process"))
+    End Sub
+
+    <Fact>
+    Public Sub A_process_that_has_ended_is_logged_instead()
+        Dim sleeper As Process = Process.Start("sleep", "30")
+        Dim entry As PROCESSENTRY32 = Form1.EnumProcesses().Find(Function(p) p.th32ProcessID = sleeper.Id)
+        sleeper.Kill()
+        sleeper.WaitForExit()
+        Using f As New Form1()
+            Form1.errcode_ar = New List(Of String)
+            f.addProcess(entry)
+            Assert.Empty(f.ListView1.Items)
+            Assert.StartsWith("PID " & sleeper.Id & " : ", Assert.Single(Form1.errcode_ar))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TCP_connections_show_a_listener()
+        Assert.Contains("127.0.0.1:" & loaded.ListenerPort & "|0.0.0.0:0|State 2|PID " & Process.GetCurrentProcess().Id, loaded.Listed("TCP"))
+    End Sub
+
+    <Fact>
+    Public Sub Files_show_size_MD5_and_icon_and_a_missing_one_is_logged()
+        Dim prog = loaded.Rows.Where(Function(r) r(2).Contains("/prog.exe")).ToList()
+        Assert.Equal(2, prog.Count)
+        For Each row As String() In prog
+            Assert.Equal({"8bytes", API.MD5CalcFile(Path.Combine(loaded.Dir, "prog.exe"))}, row.Skip(5).Take(2))
+            Assert.NotEqual("-1", row(7))
+        Next
+        Dim missing As String() = loaded.Rows.Single(Function(r) r(1) = "Missing")
+        Assert.Equal({"", "", "-1"}, missing.Skip(5))
+        Assert.Single(loaded.Listed("Error").Where(Function(r) r.Contains(loaded.Dir & "/missing.exe : ")))
+    End Sub
+
+    <Fact>
+    Public Sub The_report_has_a_row_for_each_row_with_its_icon()
+        Assert.Equal(loaded.Rows.Count + 1, Text.RegularExpressions.Regex.Matches(loaded.Report, "<tr>").Count)
+        Dim icons = Text.RegularExpressions.Regex.Matches(loaded.Report, "data:image/png;base64,([^""]+)")
+        Assert.Equal(loaded.Rows.Where(Function(r) r(7) <> "-1").Count, icons.Count)
+        Assert.Equal("PNG", Text.Encoding.ASCII.GetString(Convert.FromBase64String(icons(0).Groups(1).Value), 1, 3))
     End Sub
 End Class
