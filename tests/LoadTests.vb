@@ -10,6 +10,8 @@ Public Class LoadedForm
     Public ReadOnly Report As String
 
     Public Sub New()
+        ' Dispose empties the registry: only one of the run's own, as tests/run.sh gives, may be used.
+        If Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH") Is Nothing Then Throw New InvalidOperationException("MONO_REGISTRY_PATH is not set")
         Directory.CreateDirectory(Path.Combine(Dir, "startup"))
         For Each f As String In {"prog.exe", "handler.dll", "addon.dll", "startup/tool.exe", "startup/desktop.ini"}
             File.WriteAllText(Path.Combine(Dir, f), f)
