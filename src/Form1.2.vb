@@ -645,8 +645,8 @@ Partial Public Class Form1
         filter_default_svc = filter_default_svc & "[bluetoothuserservice]"
         filter_default_svc = filter_default_svc & "[bcastdvruserservice]"
         filter_default_svc = filter_default_svc & "[cloudidsvc]"
-        filter_default_svc = filter_default_svc & "[NPSMSvc]"
-        filter_default_svc = filter_default_svc & "[P9RdrService]"
+        filter_default_svc = filter_default_svc & "[npsmsvc]"
+        filter_default_svc = filter_default_svc & "[p9rdrservice]"
 
         ' filter_shellarray holds key paths below the classes root with no hkcr\ prefix, mixing
         ' shell verbs and shellex context-menu handlers in one list.
