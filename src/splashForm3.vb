@@ -57,6 +57,9 @@ Public Class splashForm3
         ' The 15-pixel pen is centred on the window edge, so only its inner half shows.
         graph.SetClip(rgn, CombineMode.Replace)
         graph.DrawRectangle(pen, rect)
+        rgn.Dispose()
+        pen.Dispose()
+        graph.Dispose()
         Dim btn1 As Button = DirectCast(Me.Controls.Item("btn1"), Button)
         Dim btn2 As Button = DirectCast(Me.Controls.Item("btn2"), Button)
         Dim btn3 As Button = DirectCast(Me.Controls.Item("btn3"), Button)
