@@ -218,7 +218,7 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub listallgetvalue_hklm(ByVal outlist As List(Of String), ByVal inlist As List(Of String))
         Dim regvaluekind As RegistryValueKind
-        Dim regkey As RegistryKey
+        Dim regkey As RegistryKey = Nothing
         Dim regstring As String = ""
         Dim regval As String
         Dim regvalarr() As String
@@ -273,6 +273,8 @@ Partial Public Class Form1
                 End If
             Catch err As Exception
                 errcode_ar.Add("GetValueKind Error : " + "HKLM\" + regsubkey + " " + err.Message)
+            Finally
+                If regkey IsNot Nothing Then regkey.Close()
             End Try
         Next
     End Sub
@@ -282,7 +284,7 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub listallgetvalue_hkcu(ByVal outlist As List(Of String), ByVal inlist As List(Of String))
         Dim regvaluekind As RegistryValueKind
-        Dim regkey As RegistryKey
+        Dim regkey As RegistryKey = Nothing
         Dim regstring As String = ""
         Dim regval As String
         Dim regvalarr() As String
@@ -330,6 +332,8 @@ Partial Public Class Form1
                 End If
             Catch err As Exception
                 errcode_ar.Add("GetValueKind Error : " + "HKCU\" + regsubkey + " " + err.Message)
+            Finally
+                If regkey IsNot Nothing Then regkey.Close()
             End Try
         Next
     End Sub
@@ -521,7 +525,9 @@ Partial Public Class Form1
     Private Shared Function subkeyNames(ByVal root As RegistryKey, ByVal keyname As String) As String()
         Dim key As RegistryKey = root.OpenSubKey(keyname, False)
         If key Is Nothing Then Return New String() {}
-        Return key.GetSubKeyNames
+        Using key
+            Return key.GetSubKeyNames
+        End Using
     End Function
 
     Private Sub addRow(ByVal category As String, ByVal name As String, ByVal value As String, ByVal kind As String, ByVal location As String)

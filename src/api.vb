@@ -110,6 +110,7 @@ Public Function OpenProcess(ByVal Access As Integer, ByVal InheritHandle As Bool
             reg = reg_rt.OpenSubKey(regpath, False)
             If (Not reg Is Nothing) Then
                 subkeys = reg.GetSubKeyNames
+                reg.Close()
                 ' All leaf children of this key are listed before any child that has subkeys is
                 ' walked.
                 For Each key In subkeys
@@ -119,6 +120,7 @@ Public Function OpenProcess(ByVal Access As Integer, ByVal InheritHandle As Bool
                     Else
                         subkeys_with_subkey.Add(regpath & "\" & key)
                     End If
+                    reg.Close()
                 Next
             End If
         Catch ex As System.Exception
@@ -141,7 +143,7 @@ Public Function OpenProcess(ByVal Access As Integer, ByVal InheritHandle As Bool
     ''' </summary>
     Public Function rvkvalue_hkcu(ByVal keyname As String, ByVal valuename As String) As String
         Dim workval As String = ""
-        Dim key As Microsoft.Win32.RegistryKey
+        Dim key As Microsoft.Win32.RegistryKey = Nothing
         Try
             key = My.Computer.Registry.CurrentUser.OpenSubKey(keyname, False)
             If Not key Is Nothing Then
@@ -178,6 +180,8 @@ Public Function OpenProcess(ByVal Access As Integer, ByVal InheritHandle As Bool
             End If
         Catch ex As Exception
             Return ""
+        Finally
+            If key IsNot Nothing Then key.Close()
         End Try
     End Function
 
@@ -186,7 +190,7 @@ Public Function OpenProcess(ByVal Access As Integer, ByVal InheritHandle As Bool
     ''' </summary>
     Public Function rvkvalue_hkcr(ByVal keyname As String, ByVal valuename As String) As String
         Dim workval As String = ""
-        Dim key As Microsoft.Win32.RegistryKey
+        Dim key As Microsoft.Win32.RegistryKey = Nothing
         Try
             key = My.Computer.Registry.ClassesRoot.OpenSubKey(keyname, False)
             If Not key Is Nothing Then
@@ -216,6 +220,8 @@ Public Function OpenProcess(ByVal Access As Integer, ByVal InheritHandle As Bool
             End If
         Catch ex As Exception
             Return ""
+        Finally
+            If key IsNot Nothing Then key.Close()
         End Try
     End Function
 
@@ -224,7 +230,7 @@ Public Function OpenProcess(ByVal Access As Integer, ByVal InheritHandle As Bool
     ''' </summary>
     Public Function rvkvalue_hklm(ByVal keyname As String, ByVal valuename As String) As String
         Dim workval As String = ""
-        Dim key As Microsoft.Win32.RegistryKey
+        Dim key As Microsoft.Win32.RegistryKey = Nothing
         Try
             key = My.Computer.Registry.LocalMachine.OpenSubKey(keyname, False)
             If Not key Is Nothing Then
@@ -254,6 +260,8 @@ Public Function OpenProcess(ByVal Access As Integer, ByVal InheritHandle As Bool
             End If
         Catch ex As Exception
             Return ""
+        Finally
+            If key IsNot Nothing Then key.Close()
         End Try
     End Function
 
