@@ -126,13 +126,13 @@ Partial Public Class Form1
 
         tcp.State = row.state
 
-        addr = New System.Net.IPAddress(CType(row.localAddress, Int64))
+        addr = New System.Net.IPAddress(row.localAddress)
         tcp.localAddress = addr.ToString()
         ' Ports arrive in network byte order in the low 16 bits, so the two bytes are swapped:
         ' 0x5000 (20480) becomes 0x50 + 0 = 80.
         tcp.LocalPort = row.LocalPort \ &H100 + (row.LocalPort Mod &H100) * &H100
 
-        addr = New System.Net.IPAddress(CType(row.RemoteAddress, Int64))
+        addr = New System.Net.IPAddress(row.RemoteAddress)
         tcp.RemoteAddress = addr.ToString()
         ' Same byte swap as the local port.
         tcp.remotePort = row.remotePort \ &H100 + (row.remotePort Mod &H100) * &H100

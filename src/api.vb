@@ -164,8 +164,7 @@ Public Function OpenProcess(ByVal Access As Integer, ByVal InheritHandle As Bool
                         Return workval
                     Case RegistryValueKind.DWord
                         ' Shows a DWORD as 8 uppercase hex digits, e.g. 255 gives "000000FF".
-                        workval = Format(key.GetValue(valuename), "X8")
-                        Return workval
+                        Return Format(key.GetValue(valuename), "X8")
                 End Select
                 ' Every other kind, such as String, ExpandString or QWord, is shown through
                 ' ToString.
@@ -208,8 +207,7 @@ Public Function OpenProcess(ByVal Access As Integer, ByVal InheritHandle As Bool
                         Next
                         Return workval
                     Case RegistryValueKind.DWord
-                        workval = Format(key.GetValue(valuename), "X8")
-                        Return workval
+                        Return Format(key.GetValue(valuename), "X8")
                 End Select
                 workval = key.GetValue(valuename).ToString
             End If
@@ -248,8 +246,7 @@ Public Function OpenProcess(ByVal Access As Integer, ByVal InheritHandle As Bool
                         Next
                         Return workval
                     Case RegistryValueKind.DWord
-                        workval = Format(key.GetValue(valuename), "X8")
-                        Return workval
+                        Return Format(key.GetValue(valuename), "X8")
                 End Select
                 workval = key.GetValue(valuename).ToString
             End If
@@ -337,9 +334,7 @@ Public Function OpenProcess(ByVal Access As Integer, ByVal InheritHandle As Bool
                 ' file on disk. The Using block releases the lock that Image.FromFile holds on the
                 ' file.
                 img.Save(ms, img.RawFormat)
-                Dim imageByte = ms.ToArray()
-                Dim base64 = Convert.ToBase64String(imageByte)
-                Return base64
+                Return Convert.ToBase64String(ms.ToArray())
             End Using
         End Using
     End Function
